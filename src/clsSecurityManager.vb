@@ -319,7 +319,18 @@ Public Class clsSecurityManager
                 inf.iId = dr("Id")
                 inf.chDes = dr("iLevel").ToString
                 inf.sUserName = LTrim(RTrim(dr("NickName"))).ToUpper
-                TryLogIn(inf.sUserName, "", inf)
+                ' The stored hash, which ChangePass checks the old password against. The reader is
+                ' closed first, since the log-in runs its own commands on m_cn.
+                Dim sPass As String = dr("Password").ToString
+                dr.Close()
+                TryLogIn(inf.sUserName, sPass, inf)
+                ' The CHANNELS list just read becomes CHANNELID objects, which fill tbChannels.
+                SecurityFormatChecker()
+                m_cn = cs.SimpleConnectToDB(m_cn)
+                Dim da As New SqlDataAdapter("Select iObjectId, iAccessLevel From tblSecurityObjects Where chObjectName = 'CHANNELID' And iUserId = @iUserId", m_cn)
+                da.SelectCommand.Parameters.AddWithValue("@iUserId", iId)
+                m_UserInfo.tbChannels = New DataTable
+                da.Fill(m_UserInfo.tbChannels)
                 Return True
             Else
                 Return False
@@ -553,7 +564,7 @@ Public Class clsSecurityManager
                     ch.m_nCardNum = s2(1)
                     ch.m_sServer = s2(0)
 
-                    ch.m_bActive = s2(3) <> "FALSE"
+                    ch.m_bActive = UCase(s2(3)) <> "FALSE"
                     If s2.Length > 4 Then
                         ch.m_nChannelId = s2(4)
                     Else

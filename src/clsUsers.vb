@@ -530,12 +530,12 @@ Public Class clsUsers
                                     " ch.channelid as chid,ca.cardnum as chCardN, " & _
                                     " ch.Channelnum as chchannelnum,o.iAccessmode as Ac " & _
                                     " from Offlinerecordservers rs " & _
-                                    " inner(Join) " & _
+                                    " inner Join " & _
                                     " offlinechannel ch on  " & _
                                     " rs.serverid = ch.recordserverid " & _
                                     " inner join tblsecurityobjects o on " & _
                                     " o.iAccessLevel = ch.channelid inner join " & _
-                                    " OfflineCard ca on ca.cardid = c.cardid " & _
+                                    " OfflineCard ca on ca.cardid = ch.cardid " & _
                                     " where o.chobjectname = 'Channel' and o.chproject = 'TelsacontactManager' and o.iUserId = " & iUserId.ToString
             End If
             Dim cmd1 As New sqldataadapter
