@@ -180,7 +180,7 @@ Module Program
         Dim doneToken As Byte = If(inRpc, &HFF, &HFD)
         Dim more As Short = If(inRpc, 1, 0)
         Try
-            Dim results As New List(Of Byte())
+            Dim results As New List(Of (Tokens As Byte(), Rows As Integer))
             Dim affected As Integer
             SyncLock db
                 Using cmd = db.CreateCommand()
@@ -195,8 +195,8 @@ Module Program
                 End Using
             End SyncLock
             For i As Integer = 0 To results.Count - 1
-                w.Write(results(i), 4, results(i).Length - 4)
-                WriteDone(w, doneToken, &H10 Or If(i < results.Count - 1, 1, more), CountRows(results(i)))
+                w.Write(results(i).Tokens)
+                WriteDone(w, doneToken, &H10 Or If(i < results.Count - 1, 1, more), results(i).Rows)
             Next
             If results.Count = 0 Then WriteDone(w, doneToken, &H10 Or more, Math.Max(affected, 0))
         Catch ex As Exception
@@ -213,14 +213,9 @@ Module Program
         Return ms.ToArray()
     End Function
 
-    ' The row count is kept in the first four bytes of a buffered result set.
-    Function CountRows(ByVal result() As Byte) As Integer
-        Return BitConverter.ToInt32(result, 0)
-    End Function
-
     ' Column types come from the values (integers that fit in int, other integers, floats, text);
     ' a column with no value takes its declared type, else int.
-    Function ResultSet(ByVal reader As SqliteDataReader) As Byte()
+    Function ResultSet(ByVal reader As SqliteDataReader) As (Tokens As Byte(), Rows As Integer)
         Dim rows As New List(Of Object())
         While reader.Read()
             Dim row(reader.FieldCount - 1) As Object
@@ -229,7 +224,6 @@ Module Program
         End While
         Dim ms As New MemoryStream
         Dim w As New BinaryWriter(ms)
-        w.Write(rows.Count)
         w.Write(CByte(&H81)) : w.Write(CShort(reader.FieldCount))
         Dim kinds(reader.FieldCount - 1) As Char
         For c As Integer = 0 To reader.FieldCount - 1
@@ -249,7 +243,7 @@ Module Program
                 WriteValue(w, kinds(c), row(c))
             Next
         Next
-        Return ms.ToArray()
+        Return (ms.ToArray(), rows.Count)
     End Function
 
     Function ColumnKind(ByVal reader As SqliteDataReader, ByVal rows As List(Of Object()), ByVal c As Integer) As Char
