@@ -346,7 +346,7 @@ Public Class clsSecurityManager
 
         End Try
 
-        Return True
+        Return False
 
     End Function
 
@@ -409,7 +409,7 @@ Public Class clsSecurityManager
             Dim iDate As Integer = GetFarsiDate()
             For i As Integer = 0 To stmp.Length - 1
                 s2 = stmp(i).Split("~")
-                If s2.Length < 3 Then Continue For
+                If s2.Length < 4 Then Continue For
                 ImportChannelSetting(s2(0), s2(1), s2(2), iDate, s2(3))
             Next
             command.CommandText = "Delete From tblSecurityObjects Where iUserId = " + iUserId.ToString + " And chObjectName='CHANNELS'"
@@ -558,6 +558,7 @@ Public Class clsSecurityManager
             For i = 0 To channels.Length - 1
                 If channels(i).Length > 0 Then
                     s2 = channels(i).Split("~")
+                    If s2.Length < 4 Then Continue For
                     ch = New TChannel
                     ch.m_bActive = False
                     ch.m_channelnum = s2(2)

@@ -225,7 +225,7 @@ Public Class clsUsers
 
         End Try
         If m_cn Is Nothing Then
-            Return "no Connection"
+            Return False
         End If
 
         ' Returns the caller plus every user with no USERPARENT object whose iAccessLevel differs
@@ -446,7 +446,7 @@ Public Class clsUsers
 
         End Try
         If m_cn Is Nothing Then
-            Return "no Connection"
+            Return False
         End If
 
         Dim cmd As New SqlClient.SqlCommand(" SELECT [Id], [NickName],[iLevel]  FROM [User] " & _
@@ -723,7 +723,7 @@ Public Class clsUsers
 
             Dim iUserId As Object = cmdtodo.ExecuteScalar()
 
-            If IsDBNull(iUserId) Then
+            If iUserId Is Nothing OrElse IsDBNull(iUserId) Then
                 Return "no Saved"
             End If
             ' The format is "Id~Id~NAME": the Id appears twice, unlike the other overloads.
@@ -766,7 +766,7 @@ Public Class clsUsers
 
             Dim iUserId As Object = cmdtodo.ExecuteScalar()
 
-            If IsDBNull(iUserId) Then
+            If iUserId Is Nothing OrElse IsDBNull(iUserId) Then
                 Return "no Saved"
             End If
             Return iUserId.ToString & "~" & chUserName & "~" & iLevel

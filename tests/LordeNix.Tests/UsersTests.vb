@@ -80,6 +80,16 @@ Public Class UsersTests
         Assert.Equal("ADMIN,BOSS,ENVOY", Names(tb))
         Assert.True(users.ChildUsers(tb, 2))
         Assert.Equal("CLERK", Names(tb))
+        ' A program whose .config names no database gets False from both.
+        Dim offline As AppDomain = AppDomain.CreateDomain("offline", Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = "none.config"})
+        offline.DoCallBack(AddressOf ListWithoutDatabase)
+        Assert.Equal({False, False}, offline.GetData("answers"))
+        AppDomain.Unload(offline)
+    End Sub
+
+    Private Shared Sub ListWithoutDatabase()
+        Dim users As New clsUsers
+        AppDomain.CurrentDomain.SetData("answers", {users.AllUsers(Nothing, 2), users.ChildUsers(Nothing, 2)})
     End Sub
 
     <Fact>
