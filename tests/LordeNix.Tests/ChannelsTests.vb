@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 7: the channels, servers and cards of the recorder tables.
+''' The channels, servers and cards of the recorder tables.
 ''' </summary>
 Public Class ChannelsTests
     Private ReadOnly users As New clsUsers

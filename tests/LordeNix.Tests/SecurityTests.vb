@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 8 to 11: log-in and rights, record-list filters, access values, the Persian date.
+''' Log-in and rights, record-list filters, access values, the Persian date.
 ''' </summary>
 Public Class SecurityTests
     Private ReadOnly users As New clsUsers

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 1 to 6: create, look up, list, edit and delete users, change passwords.
+''' Create, look up, list, edit and delete users, change passwords.
 ''' </summary>
 Public Class UsersTests
     Private ReadOnly users As New clsUsers
