@@ -1,7 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Threading.Thread
-Imports System.Diagnostics.Debug
-Imports System.Object
 Public Class clsSecurityManager
 
     Public Const RECORDSLIST As String = "RecordsList"
