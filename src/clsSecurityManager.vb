@@ -152,7 +152,6 @@ Public Class clsSecurityManager
 
     Public Function GetCartablAccess() As String
         Dim sReturn As String = ""
-        Dim dr As SqlDataReader = Nothing
         Dim i As Integer = 0
         Try
 
@@ -168,12 +167,6 @@ Public Class clsSecurityManager
             Next
         Catch ex As Exception
 
-        Finally
-            If Not (dr Is Nothing) Then
-                If Not dr.IsClosed Then
-                    dr.Close()
-                End If
-            End If
         End Try
         If sReturn.Length > 0 Then
             sReturn += " ) "
@@ -209,8 +202,7 @@ Public Class clsSecurityManager
             MsgBox("incorrect password!", MsgBoxStyle.Critical)
             Return False
         End If
-        Dim mstr As String = ""
-        mstr = u.Update(sUserName, newpass)
+        Dim mstr As String = u.Update(sUserName, newpass)
         If mstr.Contains("~") Then
         Else
             Select Case mstr
@@ -229,8 +221,7 @@ Public Class clsSecurityManager
 
     Public Function AdminChangePass(ByVal sClientUserName As String, ByVal newpass As String) As Boolean
         Dim u As New clsUsers
-        Dim mstr As String = ""
-        mstr = u.Update(sClientUserName, newpass)
+        Dim mstr As String = u.Update(sClientUserName, newpass)
         If mstr.Contains("~") Then
         Else
             Select Case mstr
@@ -249,20 +240,17 @@ Public Class clsSecurityManager
 
     Public Function CreateUser(ByVal Userinf As TUserInfo, ByRef sUserInfo As String) As Boolean
         Dim u As New clsUsers
-        Dim m_iNewUserGroup As String
-
-        m_iNewUserGroup = 0
-        Dim m_iResult As String = u.Save(Userinf.sUserName, Userinf.sPassword, Userinf.iLevel)
-        If m_iResult.Contains("~") Then
-            sUserInfo = m_iResult
+        Dim sResult As String = u.Save(Userinf.sUserName, Userinf.sPassword, Userinf.iLevel)
+        If sResult.Contains("~") Then
+            sUserInfo = sResult
             Return True
         Else
-            Select Case m_iResult
+            Select Case sResult
                 Case "Z2"
                     MsgBox("This User Already Exist!", MsgBoxStyle.Exclamation)
                     Return False
                 Case Else
-                    MsgBox(m_iResult)
+                    MsgBox(sResult)
                     Return False
             End Select
         End If
@@ -682,7 +670,6 @@ Public Class clsSecurityManager
             m_UserInfo.sUserName = sUserName
             Me.sUserName = sUserName
             m_UserInfo.sPassword = sPass
-            m_UserInfo.sUserName = Me.sUserName
 
             iUserId = m_UserInfo.iId
 
