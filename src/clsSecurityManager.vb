@@ -271,9 +271,9 @@ Public Class clsSecurityManager
     'new setup.
     Public Shared Function IsAccessed(ByRef ac As Integer, ByVal mode As enmSecurityAccessMod) As Boolean
         If ac = -1 Then Return True
-        Dim lenAccessMode As Integer = mode
+        Dim iAccessMode As Integer = mode
         Dim stac As String = ac.ToString
-        Dim sAccessMode As String = lenAccessMode.ToString
+        Dim sAccessMode As String = iAccessMode.ToString
         If stac.Length < sAccessMode.Length Then Return False
         Dim sComp As String = stac.Substring(stac.Length - sAccessMode.Length)
         If sComp >= sAccessMode Then
@@ -569,7 +569,7 @@ Public Class clsSecurityManager
         stmp = ""
         sec.GetCartablsAccess(iUserId, stmp)
         Dim iBlackList As Integer = sec.GetBlackListCartableId
-        Dim i1 As TCartabl = Nothing
+        Dim cart As TCartabl = Nothing
         If stmp.Contains("~") Then
             Dim cartabl() As String = stmp.Split("|")
             Dim s3() As String
@@ -577,14 +577,14 @@ Public Class clsSecurityManager
                 For i = 0 To cartabl.Length - 1
                     s3 = cartabl(i).Split("~")
                     If s3.Length > 4 Then
-                        i1 = New TCartabl
-                        i1.m_sId = s3(0)
-                        i1.m_bRead = Boolean.Parse(s3(1))
-                        i1.m_bEdit = Boolean.Parse(s3(2))
-                        i1.m_bDelete = Boolean.Parse(s3(3))
-                        i1.m_bPlay = Boolean.Parse(s3(4))
-                        uf.bAccessToCartables = uf.bAccessToCartables Or i1.m_bRead
-                        uf.arCartabls.Add(i1)
+                        cart = New TCartabl
+                        cart.m_sId = s3(0)
+                        cart.m_bRead = Boolean.Parse(s3(1))
+                        cart.m_bEdit = Boolean.Parse(s3(2))
+                        cart.m_bDelete = Boolean.Parse(s3(3))
+                        cart.m_bPlay = Boolean.Parse(s3(4))
+                        uf.bAccessToCartables = uf.bAccessToCartables Or cart.m_bRead
+                        uf.arCartabls.Add(cart)
                     End If
                 Next
             End If
