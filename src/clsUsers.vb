@@ -52,17 +52,15 @@ Public Class clsUsers
             End If
         End If
         m_cn = m_sql.SimpleConnectToDB(m_cn)
-        Dim cmd As New SqlClient.SqlCommand
-        Dim chtestPass As String = ""
         ' Find(name, password) compares against the same ComputeHash call with "SHA256" and
         ' Nothing. Both must give identical output for the same input, or saved users can't be
         ' found by password.
-        chtestPass = clsHSA.ComputeHash(chPureUserPas, "SHA256", Nothing)
+        Dim chHashedPass As String = clsHSA.ComputeHash(chPureUserPas, "SHA256", Nothing)
 
         If m_cn Is Nothing Then
             Return "no Connection"
         End If
-        cmd = New SqlCommand("", m_cn)
+        Dim cmd As New SqlCommand("", m_cn)
         ' This local Object hides the public iUserId field, so Save never changes the field that
         ' InitChannels reads.
         Dim iUserId As Object = Nothing
@@ -87,7 +85,7 @@ Public Class clsUsers
             cmd.CommandText = strCMD
             cmd.Parameters.AddWithValue("@Id", iUserId)
             cmd.Parameters.AddWithValue("@NickName", LTrim(RTrim(UCase(chUserName))))
-            cmd.Parameters.AddWithValue("@Password", chtestPass)
+            cmd.Parameters.AddWithValue("@Password", chHashedPass)
             cmd.Parameters.AddWithValue("@iLevel", CInt(iLevel))
             cmd.ExecuteNonQuery()
             ' The success format is "Id~NAME~Level" with no trailing "|". Callers tell success
@@ -218,12 +216,6 @@ Public Class clsUsers
     ''' <remarks></remarks>
     Public Function AllUsers(ByRef tb As DataTable, ByVal iUser As Integer) As Boolean
         m_cn = m_sql.SimpleConnectToDB(m_cn)
-        'create the new query
-
-        Try
-        Catch ex As Exception
-
-        End Try
         If m_cn Is Nothing Then
             Return False
         End If
@@ -242,7 +234,6 @@ Public Class clsUsers
             cmd.CommandText &= " And [Id] <>  1 "
         End If
         cmd.CommandText &= " Order by NickName "
-        Dim strFinalString As String = ""
         Dim da As New SqlClient.SqlDataAdapter
         da.SelectCommand = cmd
         ' A Nothing table is replaced and handed back through ByRef. Clear drops earlier rows so
@@ -439,12 +430,6 @@ Public Class clsUsers
         ' Returns users whose USERPARENT security object points at iUser through iObjectId with
         ' iAccessLevel other than 1, ordered by name.
         m_cn = m_sql.SimpleConnectToDB(m_cn)
-        'create the new query
-
-        Try
-        Catch ex As Exception
-
-        End Try
         If m_cn Is Nothing Then
             Return False
         End If
@@ -461,7 +446,6 @@ Public Class clsUsers
             cmd.CommandText &= " And [Id] <>  1 "
         End If
         cmd.CommandText &= " Order by NickName "
-        Dim strFinalString As String = ""
         Dim da As New SqlClient.SqlDataAdapter
         da.SelectCommand = cmd
         If tb Is Nothing Then tb = New DataTable
@@ -702,8 +686,6 @@ Public Class clsUsers
 
         m_cn = m_sql.SimpleConnectToDB(m_cn)
         chUserName = LTrim(RTrim(UCase(chUserName)))
-        Dim chTestS As String = Find(chUserName)
-        Dim bToMakeSure As String = chTestS.Length = 0
 
         If m_cn Is Nothing Then
             Return "no Connection"
