@@ -522,10 +522,10 @@ Public Class clsUsers
                                     " OfflineCard ca on ca.cardid = ch.cardid " & _
                                     " where o.chobjectname = 'Channel' and o.chproject = 'TelsacontactManager' and o.iUserId = " & iUserId.ToString
             End If
-            Dim cmd1 As New sqldataadapter
-            Dim tb As New datatable
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb)
+            Dim da As New SqlDataAdapter
+            Dim tb As New DataTable
+            da.SelectCommand = cmd
+            da.Fill(tb)
             Return tb
 
 
@@ -561,28 +561,28 @@ Public Class clsUsers
                                                 " on ca.cardid = ch.cardid  " & _
                                                 " order by ch.channelid", m_cn)
 
-            Dim cmd1 As New SqlClient.SqlDataAdapter
+            Dim da As New SqlClient.SqlDataAdapter
             Dim tb1 As New DataTable
             Dim tb2 As New DataTable
             Dim tb3 As New DataTable
-            Dim ch As New DataSet
-            ' cmd1 keeps a reference to cmd, so each later change to cmd.CommandText changes what
+            Dim ds As New DataSet
+            ' da keeps a reference to cmd, so each later change to cmd.CommandText changes what
             ' the next Fill runs. Each Fill goes into its own table.
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb1)
-            ch.Tables.Add(tb1)
+            da.SelectCommand = cmd
+            da.Fill(tb1)
+            ds.Tables.Add(tb1)
             cmd.CommandText = "select distinct [ServerName],serverid as rsid " & _
                                 " from Offlinerecordservers  "
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb2)
-            ch.Tables.Add(tb2)
+            da.SelectCommand = cmd
+            da.Fill(tb2)
+            ds.Tables.Add(tb2)
             cmd.CommandText = "select distinct [Cardnum],RecordServerid,cardid " & _
                                " from Offlinecard c inner join Offlinerecordservers rs on c.recordserverid = rs.serverid "
 
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb3)
-            ch.Tables.Add(tb3)
-            Return ch
+            da.SelectCommand = cmd
+            da.Fill(tb3)
+            ds.Tables.Add(tb3)
+            Return ds
 
 
         Catch ex As Exception
@@ -619,28 +619,28 @@ Public Class clsUsers
                                                  IIf(bWithInActive, "", " AND ( ca.iActive = 1 OR ca.iActive IS NULL ) ") & _
                                                 " order by ca.cardnum,ch.Channelnum ", m_cn)
 
-            Dim cmd1 As New SqlClient.SqlDataAdapter
+            Dim da As New SqlClient.SqlDataAdapter
             Dim tb1 As New DataTable
             Dim tb2 As New DataTable
             Dim tb3 As New DataTable
-            Dim ch As New DataSet
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb1)
-            ch.Tables.Add(tb1)
+            Dim ds As New DataSet
+            da.SelectCommand = cmd
+            da.Fill(tb1)
+            ds.Tables.Add(tb1)
             cmd.CommandText = "select distinct [ServerName],serverid as rsid " & _
                                 " from Offlinerecordservers  where isactive = 1"
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb2)
-            ch.Tables.Add(tb2)
+            da.SelectCommand = cmd
+            da.Fill(tb2)
+            ds.Tables.Add(tb2)
             cmd.CommandText = "select distinct [Cardnum],RecordServerid,cardid " & _
                                " from Offlinecard c inner join Offlinerecordservers rs" & _
                                 " on c.recordserverid = rs.serverid where rs.isactive = 1 " & _
                                   IIf(bWithInActive, "", " AND ( c.iActive = 1 OR c.iActive IS NULL ) ") & _
                                " order by  [Cardnum]"
-            cmd1.SelectCommand = cmd
-            cmd1.Fill(tb3)
-            ch.Tables.Add(tb3)
-            Return ch
+            da.SelectCommand = cmd
+            da.Fill(tb3)
+            ds.Tables.Add(tb3)
+            Return ds
 
 
         Catch ex As Exception
@@ -768,7 +768,7 @@ Public Class clsUsers
             Return "no connection"
         End If
         Try
-            Dim SQLC As New SQLCommand(stCMD, m_cn)
+            Dim SQLC As New SqlCommand(stCMD, m_cn)
             SQLC.Parameters.AddWithValue("@Id", iId)
             SQLC.ExecuteNonQuery()
             Dim clsSecurity As New clsSecurityObjects
@@ -830,14 +830,14 @@ Public Class clsUsers
             Dim cmdtodo As New SqlClient.SqlCommand("Select NickName From [User] Where Id = @Id", m_cn)
             cmdtodo.Parameters.AddWithValue("@Id", iId)
 
-            Dim iLevel As Object = cmdtodo.ExecuteScalar
+            Dim oName As Object = cmdtodo.ExecuteScalar
 
-            If IsDBNull(iLevel) Then
+            If IsDBNull(oName) Then
                 ' On NULL or error the text "3" is returned, which can't be told apart from a user
                 ' whose name is "3".
                 ret = 3
             Else
-                ret = iLevel
+                ret = oName
             End If
         Catch ex As Exception
             ret = 3
